@@ -1,0 +1,3 @@
+Friend Class KHCitrixShareFileConnection
+    Public Shared Property KHShare As iKHShare
+End Class

@@ -1,0 +1,9 @@
+''' <summary>
+''' Only Id and Email are held here. Both stay Nothing until set.
+''' </summary>
+Friend Class cShareFileUser
+
+    Property Id As String
+    Property Email As String
+
+End Class
