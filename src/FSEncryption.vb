@@ -11,7 +11,7 @@ Class FSEncryption
     Private Shared saltValue As String = "<salt value>"
     Private Shared hashAlgorithm As String = "MD5"
     Private Shared passwordIterations As Integer = 5
-    Private Shared initVector As String = "<initialisation-vector>"
+    Private Shared initVector As String = "<init-vector-16>"
     Private Shared keySize As Integer = 256
 
 #End Region

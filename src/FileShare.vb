@@ -34,7 +34,7 @@ Public Class FileShare
 
 	Public Property EncryptedSiteID As String
 		Set(value As String)
-			msSiteID = FSEncryption.Decrypt(value)
+			SiteID = FSEncryption.Decrypt(value)
 		End Set
 		Get
 			If String.IsNullOrEmpty(msSiteID) Then
@@ -47,12 +47,13 @@ Public Class FileShare
 	Public WriteOnly Property SiteID As String
 		Set(value As String)
 			msSiteID = value
+			If FileShareConnection IsNot Nothing Then FileShareConnection.SiteID = value
 		End Set
 	End Property
 
 	Public Property EncryptedHostname As String
 		Set(value As String)
-			msHostName = FSEncryption.Decrypt(value)
+			Hostname = FSEncryption.Decrypt(value)
 		End Set
 		Get
 			If String.IsNullOrEmpty(msHostName) Then
@@ -65,18 +66,20 @@ Public Class FileShare
 	Public WriteOnly Property Hostname As String
 		Set(value As String)
 			msHostName = value
+			If FileShareConnection IsNot Nothing Then FileShareConnection.Hostname = value
 		End Set
 	End Property
 
 	Public WriteOnly Property Domain As String
 		Set(value As String)
 			msDomain = value
+			If FileShareConnection IsNot Nothing Then FileShareConnection.Domain = value
 		End Set
 	End Property
 
 	Public Property EncryptedUsername As String
 		Set(value As String)
-			msUsername = FSEncryption.Decrypt(value)
+			Username = FSEncryption.Decrypt(value)
 		End Set
 		Get
 			If String.IsNullOrEmpty(msUsername) Then
@@ -89,12 +92,13 @@ Public Class FileShare
 	Public WriteOnly Property Username As String
 		Set(value As String)
 			msUsername = value
+			If FileShareConnection IsNot Nothing Then FileShareConnection.Username = value
 		End Set
 	End Property
 
 	Public Property EncryptedPassword As String
 		Set(value As String)
-			msPassword = FSEncryption.Decrypt(value)
+			Password = FSEncryption.Decrypt(value)
 		End Set
 		Get
 			If String.IsNullOrEmpty(msPassword) Then
@@ -107,18 +111,20 @@ Public Class FileShare
 	Public WriteOnly Property Password As String
 		Set(value As String)
 			msPassword = value
+			If FileShareConnection IsNot Nothing Then FileShareConnection.Password = value
 		End Set
 	End Property
 
 	Public WriteOnly Property ClientID As String
 		Set(value As String)
 			msClientID = value
+			If FileShareConnection IsNot Nothing Then FileShareConnection.ClientID = value
 		End Set
 	End Property
 
 	Public Property EncryptedClientID As String
 		Set(value As String)
-			msClientID = FSEncryption.Decrypt(value)
+			ClientID = FSEncryption.Decrypt(value)
 		End Set
 		Get
 			If String.IsNullOrEmpty(msClientID) Then
@@ -131,12 +137,13 @@ Public Class FileShare
 	Public WriteOnly Property ClientSecret As String
 		Set(value As String)
 			msClientSecret = value
+			If FileShareConnection IsNot Nothing Then FileShareConnection.ClientSecret = value
 		End Set
 	End Property
 
 	Public Property EncryptedClientSecret As String
 		Set(value As String)
-			msClientSecret = FSEncryption.Decrypt(value)
+			ClientSecret = FSEncryption.Decrypt(value)
 		End Set
 		Get
 			If String.IsNullOrEmpty(msClientSecret) Then

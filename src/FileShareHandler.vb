@@ -78,6 +78,7 @@ Public Class FileShareHandler
 		End If
 
 		oNewFileShare = New FileShare
+		oNewFileShare.FileShareConnection = GetNewFileShareConnectionForType(sType)
 		oNewFileShare.Hostname = sServer
 		oNewFileShare.Domain = sDomain
 		oNewFileShare.FileShareName = sName
@@ -86,7 +87,6 @@ Public Class FileShareHandler
 		oNewFileShare.ClientID = sClientID
 		oNewFileShare.ClientSecret = sClientSecret
 		oNewFileShare.SiteID = sSiteID
-           oNewFileShare.FileShareConnection = GetNewFileShareConnectionForType(sType)
 
 		FileShares.Add(sName, oNewFileShare)
 
@@ -107,11 +107,16 @@ Public Class FileShareHandler
                    oReturn = New HighQClass
            End Select
 
+           If oReturn IsNot Nothing Then AddHandler oReturn.LargeFileUpload, AddressOf ShareLargeFileUpload
            Return oReturn
        End Function
 
 	Private Shared Sub GetShareAuthorisationKey(ByVal sURL As String, ByVal sUserName As String, ByVal sPassword As String, ByRef sCode As String)
 		RaiseEvent GetAuthorisationKey(sURL, sUserName, sPassword, sCode)
+	End Sub
+
+	Private Shared Sub ShareLargeFileUpload(ByVal sFile As String, ByRef bContinue As Boolean)
+		RaiseEvent LargeFileUpload(sFile, bContinue)
 	End Sub
 
 #End Region

@@ -286,7 +286,7 @@ Friend Class HighQClass
     Public ReadOnly Property Expired As Boolean Implements iKHShare.Expired
         Get
             If moAuth Is Nothing Then
-                Return CType(String.Empty, Boolean)
+                Return True
             End If
             Return moAuth.Expired
         End Get

@@ -149,3 +149,9 @@ Class cHighQSiteList
         End Get
     End Property
 End Class
+
+''' <summary>
+''' The category a site is filed under. Its fields are not read.
+''' </summary>
+Class cHighQSiteCategory
+End Class
