@@ -2156,7 +2156,7 @@ Friend Class HighQClass
             oXMLDoc.XmlResolver = Nothing
             oXMLDoc.LoadXml(sResult)
 
-            Return Nothing
+            Return New cHighQSite With {.id = oXMLDoc.SelectSingleNode("site/id")?.InnerText, .sitename = oXMLDoc.SelectSingleNode("site/sitename")?.InnerText, .sitefolderID = oXMLDoc.SelectSingleNode("site/sitefolderID")?.InnerText}
         Else
             Return Nothing
         End If

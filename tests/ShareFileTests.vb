@@ -204,7 +204,7 @@ Public Class ShareFileTests
 
         Dim oUnmailed As iKHRequest = oFolder.RequestFiles(False, "No mail", "", New List(Of String) From {sAddress})
         Assert.StartsWith("https://acme.sharefile.com/r-", oUnmailed.KHRequestURL)
-        Assert.DoesNotContain(CType(State()("ShareFile")("Mail"), Object()), Function(m) m("Body").EndsWith(oUnmailed.KHRequestURL))
+        Assert.Empty(CType(State()("ShareFile")("Mail"), Object()).Where(Function(m) m("Body").EndsWith(oUnmailed.KHRequestURL)))
     End Sub
 
     <Fact>

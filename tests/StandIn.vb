@@ -36,6 +36,46 @@ Module StandIn
     End Function
 
     ''' <summary>
+    ''' A new "HighQ" share of the instance "firm", its Hostname pointing at the stand-in, signed in
+    ''' as the account's user of that index.
+    ''' </summary>
+    Public Function HighQShare(sSiteID As String, Optional iUser As Integer = 0) As FileShare
+        Dim oAccount As Object = Settings("HighQ")
+        Dim oShare As FileShare = FileShareHandler.GetDisconnectedFileShare($"localhost:{Settings("HttpsPort")}/firm", "", "hq-" & Guid.NewGuid().ToString("N"), "HighQ", 2, sSiteID, oAccount("ClientId"), oAccount("ClientSecret"))
+        oShare.Username = oAccount("Users")(iUser)("Username")
+        oShare.Password = oAccount("Users")(iUser)("Password")
+        Return oShare
+    End Function
+
+    ''' <summary>
+    ''' Signs in at the URL given, as a person would in a browser, and hands back the code from the
+    ''' address it leads to. A refused sign-in gives no code.
+    ''' </summary>
+    Public Sub SignInAtUrl(sURL As String, sUserName As String, sPassword As String, ByRef sCode As String)
+        Dim oRequest As HttpWebRequest = WebRequest.Create(sURL)
+        oRequest.AllowAutoRedirect = False
+        oRequest.Method = "POST"
+        oRequest.ContentType = "application/x-www-form-urlencoded"
+        Using oForm As New StreamWriter(oRequest.GetRequestStream())
+            oForm.Write($"username={Uri.EscapeDataString(sUserName)}&password={Uri.EscapeDataString(sPassword)}")
+        End Using
+        Try
+            Using oResponse As HttpWebResponse = oRequest.GetResponse()
+                Dim sLocation As String = oResponse.Headers("Location")
+                If sLocation IsNot Nothing Then sCode = sLocation.Substring(sLocation.IndexOf("code=") + 5)
+            End Using
+        Catch ex As WebException
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The id of the HighQ folder of that (unique) name, from the stand-in's state.
+    ''' </summary>
+    Public Function HighQFolderId(sName As String) As String
+        Return CType(State()("HighQ")("Items"), Object()).Single(Function(i) i("IsFolder") AndAlso i("Name") = sName)("Id")
+    End Function
+
+    ''' <summary>
     ''' The id of a folder, the last segment of its server path.
     ''' </summary>
     Public Function FolderId(oFolder As iKHShareFolder) As String

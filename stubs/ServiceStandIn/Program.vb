@@ -34,6 +34,7 @@ Public Class ServiceAccount
     Public Property LastName As String
     Public Property TokenSeconds As Integer
     Public Property Employees As List(Of Dictionary(Of String, Object))
+    Public Property Users As List(Of Dictionary(Of String, Object))
 End Class
 
 Public Class Reply
@@ -52,6 +53,8 @@ End Class
 Module Program
     Public Settings As StandInSettings
     Private ReadOnly StateLock As New Object
+    ''' <summary>Each request answered: method, path and query, status.</summary>
+    Private ReadOnly Requests As New List(Of String)
 
     ' Arguments: the settings file, and where to write the certificate as PEM.
     Sub Main(args As String())
@@ -93,9 +96,10 @@ Module Program
             oRequest.Body.CopyTo(oBody)
             SyncLock StateLock
                 If oRequest.Path.Value = "/standin/state" Then
-                    oReply = Json(Obj("ShareFile", ShareFileService.State()))
+                    oReply = Json(Obj("ShareFile", ShareFileService.State(), "HighQ", HighQService.State(), "Requests", Requests))
                 Else
-                    oReply = If(ShareFileService.Handle(oRequest, oBody.ToArray), Empty(404))
+                    oReply = If(If(ShareFileService.Handle(oRequest, oBody.ToArray), HighQService.Handle(oRequest, oBody.ToArray)), Empty(404))
+                    Requests.Add($"{oRequest.Method} {oRequest.Path}{oRequest.QueryString} {oReply.Status}")
                 End If
             End SyncLock
         End Using
@@ -179,7 +183,7 @@ Module Program
 
     ''' <summary>
     ''' Splits a multipart/form-data body into its parts. Lines may end in CR LF or in LF alone, as
-    ''' the client writes Environment.NewLine. A filename has its doubled quotes made single.
+    ''' the client writes Environment.NewLine. A filename, sent in UTF-8, has its doubled quotes made single.
     ''' </summary>
     Public Function Multipart(sContentType As String, aBody As Byte()) As List(Of FormPart)
         Dim sBoundary As String = "--" & Regex.Match(sContentType, "boundary=""?([^"";]+)").Groups(1).Value
@@ -196,7 +200,7 @@ Module Program
             Dim sFileName As String = Regex.Match(sHead, "filename=""((?:[^""]|"""")*)""").Groups(1).Value
             oParts.Add(New FormPart With {
                 .Name = Regex.Match(sHead, " name=""([^""]*)""").Groups(1).Value,
-                .FileName = sFileName.Replace("""""", """"),
+                .FileName = Encoding.UTF8.GetString(Encoding.Latin1.GetBytes(sFileName.Replace("""""", """"))),
                 .Data = Encoding.Latin1.GetBytes(sPart.Substring(iData, sPart.Length - iData - sNewLine.Length))})
             iStart = iNext
         Loop
