@@ -6,7 +6,7 @@ here="$(cd "$(dirname "$0")" && pwd)"
 out="$here/ServiceStandIn/out"
 bash "$here/stop.sh"
 dotnet build "$here/ServiceStandIn" -c Release -o "$out" -nologo -v q >/dev/null
-port=$(python3 -c 'import json,sys; print(json.load(open(sys.argv[1]))["HttpsPort"])' "$here/ServiceStandIn/standin.settings.json")
+port=$(grep -o '"HttpsPort": *[0-9]*' "$here/ServiceStandIn/standin.settings.json" | grep -o '[0-9]*$')
 rm -f "$out/standin-cert.pem"
 nohup dotnet "$out/ServiceStandIn.dll" "$here/ServiceStandIn/standin.settings.json" "$out/standin-cert.pem" >"$out/standin.log" 2>&1 &
 echo $! >"$out/standin.pid"

@@ -1,9 +1,7 @@
+' Stand-in for the maker's KHNetworkSecurity library, which no package registry serves. It holds
+' only the Shared members that KHFileShare calls, each doing the plain file-system work.
 Imports System.IO
 
-''' <summary>
-''' Stand-in for the maker's KHNetworkSecurity library, which no package registry serves. It holds
-''' only the Shared members that KHFileShare calls, each doing the plain file-system work.
-''' </summary>
 Public Class NetworkSecurity
 
     Public Shared Function DirectoryExists(sPath As String) As Boolean

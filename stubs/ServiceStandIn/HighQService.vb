@@ -47,9 +47,9 @@ Module HighQService
         Dim oMatch As Match = Regex.Match(oRequest.Path.Value, "^/[^/]+(/authorize\.action|/api/oauth2/token|/api/2/(.*))$")
         If Not oMatch.Success Then Return Nothing
         If oMatch.Groups(1).Value = "/authorize.action" Then Return Authorize(oRequest, aBody)
-        Dim oForm As Dictionary(Of String, Microsoft.Extensions.Primitives.StringValues) = QueryHelpers.ParseQuery(Encoding.UTF8.GetString(aBody))
-        Dim Field As Func(Of String, String) = Function(sName) If(oForm.ContainsKey(sName), oForm(sName).ToString(), "")
         If oMatch.Groups(1).Value = "/api/oauth2/token" Then
+            Dim oForm As Dictionary(Of String, Microsoft.Extensions.Primitives.StringValues) = QueryHelpers.ParseQuery(Encoding.UTF8.GetString(aBody))
+            Dim Field As Func(Of String, String) = Function(sName) If(oForm.ContainsKey(sName), oForm(sName).ToString(), "")
             If Field("grant_type") <> "authorization_code" OrElse Field("client_id") <> Settings.HighQ.ClientId OrElse Field("client_secret") <> Settings.HighQ.ClientSecret OrElse
                Not Codes.ContainsKey(Field("code")) Then Return Json(Obj("error", "invalid_grant"), 400)
             Dim sToken As String = NewId("hq")
