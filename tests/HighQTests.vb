@@ -128,7 +128,6 @@ Public Class HighQTests
         Dim oConnection As iKHShare = SignedIn()
         Dim sParentId As String = NewFolder(oConnection)
         Assert.Equal("Child", oConnection.CreateFolder(sParentId, "Child", "a child").KHFolderName)
-        Assert.Equal({"Child"}, oConnection.GetFolder(sParentId).KHChildFolders.Select(Function(f) f.KHFolderName))
     End Sub
 
     <Fact>

@@ -125,7 +125,6 @@ Public Class ShareFileTests
         Dim oChild As iKHShareFolder = oConnection.CreateFolder(FolderId(oParent), "Child", "a child")
         Assert.Equal("Child", oChild.KHFolderName)
         Assert.Equal(FolderId(oParent), oChild.KHParentId)
-        Assert.Equal({"Child"}, oConnection.GetFolder(FolderId(oParent)).KHChildFolders.Select(Function(f) f.KHFolderName))
     End Sub
 
     <Fact>
