@@ -293,8 +293,8 @@ Friend Class HighQClass
     End Property
 
     ''' <summary>
-    ''' Streams /files/&lt;id&gt;/content into sToFolder\sFileName. Success is decided only by
-    ''' whether a file exists at that path afterwards.
+    ''' Streams /files/&lt;id&gt;/content into sToFolder\sFileName. Success means that this call
+    ''' wrote the whole reply to a new file at that path.
     ''' </summary>
     Public Function DownloadFile(sId As String, sToFolder As String, sFileName As String, ByRef sDownloadedTo As String) As Boolean
         Dim oHWR As Net.HttpWebRequest = Nothing
@@ -303,6 +303,7 @@ Friend Class HighQClass
         ' Path.Combine returns sFileName alone when it is an absolute path, and sToFolder is then
         ' ignored.
         Dim sPath As String = IO.Path.Combine(sToFolder, sFileName)
+        Dim bWritten As Boolean = False
 
         Dim sb As StringBuilder
         sb = New StringBuilder
@@ -343,18 +344,21 @@ Friend Class HighQClass
                 End Try
                 If oBS IsNot Nothing Then
                     Try
-                        ' CreateNew throws when a file already exists at sPath. That is swallowed
-                        ' and nothing is downloaded, yet the final existence check still returns
-                        ' True with the path of the existing file.
+                        ' CreateNew throws when a file already exists at sPath. That is swallowed,
+                        ' nothing is downloaded and the call returns False.
                         oFS = New FileStream(sPath, FileMode.CreateNew)
                     Catch
                     End Try
                 End If
                 If oFS IsNot Nothing Then
-                    Do
-                        iBytesRead = oBS.Read(baData, 0, iBufferSize)
-                        If iBytesRead > 0 Then oFS.Write(baData, 0, iBytesRead)
-                    Loop Until iBytesRead = 0
+                    Try
+                        Do
+                            iBytesRead = oBS.Read(baData, 0, iBufferSize)
+                            If iBytesRead > 0 Then oFS.Write(baData, 0, iBytesRead)
+                        Loop Until iBytesRead = 0
+                        bWritten = True
+                    Catch
+                    End Try
                 End If
 
 
@@ -447,7 +451,7 @@ Friend Class HighQClass
             End If
         End Try
 
-        If KHNetworkSecurity.NetworkSecurity.FileExists(sPath) Then
+        If bWritten AndAlso KHNetworkSecurity.NetworkSecurity.FileExists(sPath) Then
             sDownloadedTo = sPath
             Return True
         Else
@@ -1947,13 +1951,12 @@ Friend Class HighQClass
 
             'start and end dates
             oNode = oXMLDoc.CreateElement("startdate")
-            ' Uses local time. MMM follows the current thread culture, so the month abbreviation
-            ' depends on the system language.
-            oNode.InnerText = DateTime.Now.ToString("dd MMM yyyy")
+            ' Uses local time, with the invariant culture's English month abbreviation.
+            oNode.InnerText = DateTime.Now.ToString("dd MMM yyyy", System.Globalization.CultureInfo.InvariantCulture)
             oParent.AppendChild(oNode)
 
             oNode = oXMLDoc.CreateElement("enddate")
-            oNode.InnerText = DateTime.Now.AddYears(1).ToString("dd MMM yyyy")
+            oNode.InnerText = DateTime.Now.AddYears(1).ToString("dd MMM yyyy", System.Globalization.CultureInfo.InvariantCulture)
             oParent.AppendChild(oNode)
 
             'type  --- folder is default when created, we require matter for RENTARA use hence the matter is used, site is folder for intended use

@@ -485,7 +485,7 @@ Friend Class ShareFileClass
             ' narrowing.
             dRecent.Query.SearchQuery = "*"
             ' The date is local time, with no offset and no T separator, and is sent as written.
-            dRecent.Query.CreateStartDate = dChangedAfter.ToString("yyyy-MM-dd HH:mm:ss")
+            dRecent.Query.CreateStartDate = dChangedAfter.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
             Dim javaScriptSerializer As New System.Web.Script.Serialization.JavaScriptSerializer
             Dim sRecentSearchString As String = javaScriptSerializer.Serialize(dRecent)
             Dim byteArray() As Byte = System.Text.UTF8Encoding.UTF8.GetBytes(sRecentSearchString)
@@ -792,6 +792,7 @@ Friend Class ShareFileClass
         Dim oRequest As System.Net.HttpWebRequest = Nothing
         Dim oResponse As System.Net.HttpWebResponse = Nothing
         Dim sToFile As String = System.IO.Path.Combine(sToFolder, sFileName)
+        Dim bWritten As Boolean = False
         Dim sRequest As New System.Text.StringBuilder
         sRequest.Append(msRootURL)
         sRequest.Append("/Items")
@@ -837,12 +838,17 @@ Friend Class ShareFileClass
                         End Try
                     End If
                     If oStream IsNot Nothing Then
-                        Do
-                            iRead = oBuffer.Read(byteArray, 0, iBuffer)
-                            If iRead > 0 Then
-                                oStream.Write(byteArray, 0, iRead)
-                            End If
-                        Loop Until iRead = 0
+                        Try
+                            Do
+                                iRead = oBuffer.Read(byteArray, 0, iBuffer)
+                                If iRead > 0 Then
+                                    oStream.Write(byteArray, 0, iRead)
+                                End If
+                            Loop Until iRead = 0
+                            bWritten = True
+                        Catch ex As Exception
+                            LogData("ShareFileClass.DownloadFile Read " & ex.Message)
+                        End Try
                     End If
                     If oStream IsNot Nothing Then
                         Try
@@ -946,9 +952,9 @@ Friend Class ShareFileClass
                 End Try
             End If
         End Try
-        ' The return value comes only from whether sToFile exists when the method ends.
-        ' sDownloadedTo is set on True and cleared on False.
-        If KHNetworkSecurity.NetworkSecurity.FileExists(sToFile) Then
+        ' True only when this call wrote the whole reply to sToFile. sDownloadedTo is set on True
+        ' and cleared on False.
+        If bWritten AndAlso KHNetworkSecurity.NetworkSecurity.FileExists(sToFile) Then
             sDownloadedTo = sToFile
             Return True
         Else
@@ -1300,7 +1306,7 @@ Friend Class ShareFileClass
             Dim oLink As New cShareFileAPIMailItemFreeShare
 
             ' The link lapses 30 days after the local date today, date only.
-            oLink.ExpirationDate = Date.Now.AddDays(30).ToString("yyyy-MM-dd")
+            oLink.ExpirationDate = Date.Now.AddDays(30).ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
             oLink.RequireLogin = True
             Dim oParent As New cShareFileItem
             oParent.Id = sParentID
@@ -1543,7 +1549,7 @@ Friend Class ShareFileClass
         sRequest.Append("clientCreatedDateUTC=")
         ' The creation time is written in UTC as yyyy-MM-ddTHH:mm:ssZ, at whole seconds, then
         ' URL-encoded so that each ':' becomes %3a.
-        sRequest.Append(System.Web.HttpUtility.UrlEncode(KHNetworkSecurity.NetworkSecurity.FileGetCreationTimeUtc(sLocalPath).ToString("yyyy-MM-dd") & "T" & KHNetworkSecurity.NetworkSecurity.FileGetCreationTimeUtc(sLocalPath).ToString("HH:mm:ss") & "Z"))
+        sRequest.Append(System.Web.HttpUtility.UrlEncode(KHNetworkSecurity.NetworkSecurity.FileGetCreationTimeUtc(sLocalPath).ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture) & "T" & KHNetworkSecurity.NetworkSecurity.FileGetCreationTimeUtc(sLocalPath).ToString("HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "Z"))
         If Not bFirst Then
             sRequest.Append("?")
             bFirst = True
@@ -1551,7 +1557,7 @@ Friend Class ShareFileClass
             sRequest.Append("&")
         End If
         sRequest.Append("clientModifiedDateUTC=")
-        sRequest.Append(System.Web.HttpUtility.UrlEncode(KHNetworkSecurity.NetworkSecurity.FileGetLastWriteTimeUtc(sLocalPath).ToString("yyyy-MM-dd") & "T" & KHNetworkSecurity.NetworkSecurity.FileGetLastWriteTimeUtc(sLocalPath).ToString("HH:mm:ss") & "Z"))
+        sRequest.Append(System.Web.HttpUtility.UrlEncode(KHNetworkSecurity.NetworkSecurity.FileGetLastWriteTimeUtc(sLocalPath).ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture) & "T" & KHNetworkSecurity.NetworkSecurity.FileGetLastWriteTimeUtc(sLocalPath).ToString("HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "Z"))
         Try
             oRequest = System.Net.WebRequest.Create(sRequest.ToString)
             FileShareHandler.SetProxy(oRequest, Me)
@@ -1700,10 +1706,9 @@ Friend Class ShareFileClass
             ' list.
             If Not oUploadResult.UploadError Then
                 For Each oItem In oUploadResult.UploadedFiles
-                    ' The lookup goes through the shared KHShare, which New sets to the newest
-                    ' instance, not necessarily Me. A Nothing from GetFile is still added, so the
-                    ' list can hold Nothing entries.
-                    Dim oFile As iKHShareFile = KHCitrixShareFileConnection.KHShare.GetFile(oItem.id)
+                    ' The lookup goes through Me, whatever instance is newest. A Nothing from
+                    ' GetFile is still added, so the list can hold Nothing entries.
+                    Dim oFile As iKHShareFile = GetFile(oItem.id)
                     oReturn.Add(oFile)
                 Next
                 Return oReturn
@@ -2615,10 +2620,10 @@ Friend Class ShareFileClass
                 oRequestNoMail.Recipients = oReceipients
                 oRequestNoMail.Parent = oParent
                 ' Expiry and tracking both end 7 days after the local date today, date only.
-                oRequestNoMail.ExpirationDate = DateAdd(DateInterval.Day, 7, Date.Now).ToString("yyyy-MM-dd")
+                oRequestNoMail.ExpirationDate = DateAdd(DateInterval.Day, 7, Date.Now).ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
                 oRequestNoMail.RequireLogin = False
                 oRequestNoMail.RequireUserInfo = True
-                oRequestNoMail.TrackUntilDate = DateAdd(DateInterval.Day, 7, Date.Now).ToString("yyyy-MM-dd")
+                oRequestNoMail.TrackUntilDate = DateAdd(DateInterval.Day, 7, Date.Now).ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
                 oRequestNoMail.SendFrequency = -1
                 oRequestNoMail.SendInterval = -1
                 javaScriptSerializer = New System.Web.Script.Serialization.JavaScriptSerializer

@@ -38,7 +38,7 @@ Class cHighQFile
 
         End Get
         Set(value As Date)
-            createddate = value.ToString("dd MMM yyyy HH:mm")
+            createddate = value.ToString("dd MMM yyyy HH:mm", CultureInfo.InvariantCulture)
         End Set
     End Property
 
@@ -60,7 +60,7 @@ Class cHighQFile
 
         End Get
         Set(value As Date)
-            modifieddate = value.ToString("dd MMM yyyy HH:mm")
+            modifieddate = value.ToString("dd MMM yyyy HH:mm", CultureInfo.InvariantCulture)
         End Set
     End Property
 

@@ -38,7 +38,7 @@ Class cHighQFolder
 
         End Get
         Set(value As Date)
-            createddate = value.ToString("dd MMM yyyy HH:mm")
+            createddate = value.ToString("dd MMM yyyy HH:mm", CultureInfo.InvariantCulture)
         End Set
     End Property
 
@@ -58,12 +58,12 @@ Class cHighQFolder
             Return Date.MinValue
         End Get
         Set(value As Date)
-            modifieddate = value.ToString("dd MMM yyyy HH:mm")
+            modifieddate = value.ToString("dd MMM yyyy HH:mm", CultureInfo.InvariantCulture)
         End Set
     End Property
 
     ''' <summary>
-    ''' Nothing means not loaded yet. After the first read it always holds a list, possibly
+    ''' Nothing means not loaded yet. After the first successful read it holds a list, possibly
     ''' empty, which is returned on every later read.
     ''' </summary>
     Private moChildFolders As List(Of iKHShareFolder) = Nothing
@@ -83,9 +83,9 @@ Class cHighQFolder
 
             End Try
 
-            ' After a failure an empty list is cached, so the fetch is not retried on later
-            ' reads.
-            If moChildFolders Is Nothing Then moChildFolders = New List(Of iKHShareFolder)
+            ' After a failure an empty list is returned but not cached, so a later read fetches
+            ' again.
+            If moChildFolders Is Nothing Then Return New List(Of iKHShareFolder)
             Return moChildFolders
         End Get
     End Property
@@ -93,8 +93,8 @@ Class cHighQFolder
     Private moChildFiles As List(Of iKHShareFile) = Nothing
     Public ReadOnly Property KHFiles As List(Of iKHShareFile) Implements iKHShareFolder.KHFiles
         Get
-            ' Same caching rule as KHChildFolders: the first result, or an empty list after a
-            ' failure, is kept.
+            ' Same caching rule as KHChildFolders: the first result is kept, and a failure gives
+            ' an empty list that is not kept.
             If moChildFiles IsNot Nothing Then Return moChildFiles
 
             Try
@@ -105,7 +105,7 @@ Class cHighQFolder
 
             End Try
 
-            If moChildFiles Is Nothing Then moChildFiles = New List(Of iKHShareFile)
+            If moChildFiles Is Nothing Then Return New List(Of iKHShareFile)
             Return moChildFiles
         End Get
     End Property

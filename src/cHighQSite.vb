@@ -59,7 +59,7 @@ Class cHighQSite
         End Get
         Set(value As Date)
             ' Only the date is written, so any time of day in value is lost.
-            startdate = value.ToString("dd MMM yyyy")
+            startdate = value.ToString("dd MMM yyyy", CultureInfo.InvariantCulture)
         End Set
     End Property
 
@@ -79,7 +79,7 @@ Class cHighQSite
             Return Date.MinValue
         End Get
         Set(value As Date)
-            enddate = value.ToString("dd MMM yyyy")
+            enddate = value.ToString("dd MMM yyyy", CultureInfo.InvariantCulture)
         End Set
     End Property
 
@@ -100,7 +100,7 @@ Class cHighQSite
 
         End Get
         Set(value As Date)
-            createddate = value.ToString("dd MMM yyyy")
+            createddate = value.ToString("dd MMM yyyy", CultureInfo.InvariantCulture)
         End Set
     End Property
 
@@ -122,7 +122,7 @@ Class cHighQSite
 
         End Get
         Set(value As Date)
-            archiveddate = value.ToString("dd MMM yyyy")
+            archiveddate = value.ToString("dd MMM yyyy", CultureInfo.InvariantCulture)
         End Set
     End Property
 End Class

@@ -160,7 +160,7 @@ Friend Class cShareFileFolder
     End Function
 
     Public Function KHFolderPermissionsURL() As String Implements iKHShareFolder.KHFolderPermissionsURL
-        Return TryCast(KHCitrixShareFileConnection.KHShare, ShareFileClass).KHFolderAccessURL(KHFolderId)
+        Return TryCast(KHCitrixShareFileConnection.KHShare, ShareFileClass).KHFolderPermissionsURL(KHFolderId)
     End Function
 
 

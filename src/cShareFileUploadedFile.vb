@@ -9,7 +9,7 @@ Class cShareFileUploadedFile
     Public Property id As String
     Public Property filename As String
     Public Property displayname As String
-    Public Property size As Integer
+    Public Property size As Long
     Public Property md5 As String
 
 #End Region

@@ -399,6 +399,13 @@ Class cShareFileUploader
             End Try
         Catch ex As Exception
         Finally
+            ' A large file's stream is still open here when sending the body failed.
+            If fs IsNot Nothing Then
+                Try
+                    fs.Close()
+                Catch
+                End Try
+            End If
             ' oHttpReq is set to Nothing right after GetResponse, so this runs only when an error
             ' happened before that. Every call is wrapped because it may throw.
             If oHttpReq IsNot Nothing Then

@@ -54,14 +54,22 @@ Public Class HighQTests
     Public Sub SharingRootFolderFindsOrMakesTheSite()
         Dim sSite As String = "site-" & Guid.NewGuid().ToString("N")
         Dim oFirst As iKHShare = SignedIn(sSite)
-        Assert.Equal(sSite, oFirst.SharingRootFolder().KHFolderName)
+        ' The site is made under a culture whose month names aren't English.
+        Dim oCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
+        Try
+            Assert.Equal(sSite, oFirst.SharingRootFolder().KHFolderName)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = oCulture
+        End Try
         Dim iSiteId As Integer
         Assert.True(Integer.TryParse(oFirst.SiteID, iSiteId))
 
         Dim oSecond As iKHShare = SignedIn(sSite)
         Assert.Equal(sSite, oSecond.SharingRootFolder().KHFolderName)
         Assert.Equal(oFirst.SiteID, oSecond.SiteID)
-        Assert.Single(CType(State()("HighQ")("Sites"), Object()).Where(Function(s) s("sitename") = sSite))
+        Dim oSite As Object = CType(State()("HighQ")("Sites"), Object()).Single(Function(s) s("sitename") = sSite)
+        Assert.True(Date.TryParseExact(oSite("startdate"), "dd MMM yyyy", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, Nothing))
 
         Assert.Equal(sSite, SignedIn(oFirst.SiteID).SharingRootFolder().KHFolderName)
     End Sub

@@ -116,6 +116,10 @@ Public Class ShareFileTests
         Finally
             RemoveHandler FileShareHandler.LargeFileUpload, AddressOf AnswerLargeFile
         End Try
+
+        ' A share made after this connection doesn't take over the lookup of what it uploaded.
+        ShareFileShare("wrong")
+        Assert.Equal("last.txt", Upload(oConnection, oFolder, "last.txt", "x").KHFileName)
     End Sub
 
     <Fact>
@@ -179,6 +183,17 @@ Public Class ShareFileTests
 
         Dim oResults As iKHSearchResults = oConnection.GetFolder(FolderId(oFolder)).KHRecentFiles(dFrom)
         Assert.Equal({"newer.txt"}, oResults.KHResults.Select(Function(r) r.KHFile.KHFileName))
+
+        ' The dates sent keep their form under a culture that writes times as 21.05.03.
+        Dim oCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fi-FI")
+        Try
+            Upload(oConnection, oFolder, "later.txt", "z")
+            oResults = oConnection.GetFolder(FolderId(oFolder)).KHRecentFiles(dFrom)
+            Assert.Equal({"later.txt", "newer.txt"}, oResults.KHResults.Select(Function(r) r.KHFile.KHFileName).OrderBy(Function(n) n))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = oCulture
+        End Try
     End Sub
 
     <Fact>
@@ -207,10 +222,11 @@ Public Class ShareFileTests
     End Sub
 
     <Fact>
-    Public Sub FolderAccessUrlIsTheFoldersWebLink()
+    Public Sub FolderAccessUrlIsTheFoldersWebLinkAndThereIsNoPermissionsUrl()
         Dim oConnection As iKHShare = SignedIn()
         Dim oFolder As iKHShareFolder = NewFolder(oConnection)
         Assert.Equal("https://acme.sharefile.com/home/shared/" & FolderId(oFolder), oFolder.KHFolderAccessURL())
+        Assert.Equal("", oFolder.KHFolderPermissionsURL())
     End Sub
 
     <Fact>
