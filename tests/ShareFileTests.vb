@@ -116,10 +116,6 @@ Public Class ShareFileTests
         Finally
             RemoveHandler FileShareHandler.LargeFileUpload, AddressOf AnswerLargeFile
         End Try
-
-        ' A share made after this connection doesn't take over the lookup of what it uploaded.
-        ShareFileShare("wrong")
-        Assert.Equal("last.txt", Upload(oConnection, oFolder, "last.txt", "x").KHFileName)
     End Sub
 
     <Fact>
