@@ -8,11 +8,11 @@ Friend Class Globals
 		Dim oProcess As Process = Process.GetCurrentProcess()
 
 		Dim sResult As String = oProcess.ProcessName
-		Dim iAssignment As Integer
+		Dim iDot As Integer
 
-		iAssignment = sResult.IndexOf(".")
-		If iAssignment > -1 Then
-			sResult = sResult.Substring(0, iAssignment)
+		iDot = sResult.IndexOf(".")
+		If iDot > -1 Then
+			sResult = sResult.Substring(0, iDot)
 		End If
 
 		Return sResult

@@ -157,16 +157,16 @@ Friend Class HighQClass
             ' characters but 5 bytes.
             oHWR.ContentLength = aPost.Length
 
-            Dim sReqStream As IO.Stream
-            sReqStream = oHWR.GetRequestStream
-            sReqStream.Write(aPost, 0, aPost.Length)
-            sReqStream.Close()
+            Dim oReqStream As IO.Stream
+            oReqStream = oHWR.GetRequestStream
+            oReqStream.Write(aPost, 0, aPost.Length)
+            oReqStream.Close()
 
             Try
-                sReqStream.Dispose()
+                oReqStream.Dispose()
             Catch ex As Exception
             End Try
-            sReqStream = Nothing
+            oReqStream = Nothing
 
             ' GetResponse throws a WebException for any 4xx or 5xx reply. The bare Catch below
             ' swallows it, sResult stays empty and the method returns Nothing.
@@ -648,16 +648,16 @@ Friend Class HighQClass
 
             oHWR.ContentLength = aPost.Length
 
-            Dim sReqStream As IO.Stream
-            sReqStream = oHWR.GetRequestStream
-            sReqStream.Write(aPost, 0, aPost.Length)
-            sReqStream.Close()
+            Dim oReqStream As IO.Stream
+            oReqStream = oHWR.GetRequestStream
+            oReqStream.Write(aPost, 0, aPost.Length)
+            oReqStream.Close()
 
             Try
-                sReqStream.Dispose()
+                oReqStream.Dispose()
             Catch ex As Exception
             End Try
-            sReqStream = Nothing
+            oReqStream = Nothing
 
             oHWSR = CType(oHWR.GetResponse(), Net.HttpWebResponse)
             oHWR = Nothing
@@ -1205,15 +1205,15 @@ Friend Class HighQClass
 
             oHWR.ContentLength = aFormData.Length
 
-            Dim sReqStream As IO.Stream
-            sReqStream = oHWR.GetRequestStream
-            sReqStream.Write(aFormData, 0, aFormData.Length)
-            sReqStream.Close()
+            Dim oReqStream As IO.Stream
+            oReqStream = oHWR.GetRequestStream
+            oReqStream.Write(aFormData, 0, aFormData.Length)
+            oReqStream.Close()
             Try
-                sReqStream.Dispose()
+                oReqStream.Dispose()
             Catch ex As Exception
             End Try
-            sReqStream = Nothing
+            oReqStream = Nothing
 
 
             oHWSR = CType(oHWR.GetResponse(), Net.HttpWebResponse)
@@ -1450,7 +1450,7 @@ Friend Class HighQClass
         Const sDisposition As String = "Content-Disposition: form-data; name=""file"""
         ' The filename parameter carries the full local path with any double quote doubled. The
         ' separate "filename" form field in the tail carries only the name without its extension.
-        Dim sDisposition2 As String = sDisposition & "; filename=""" + sLocalPath.Replace("""", """""") & """" + Environment.NewLine
+        Dim sFileDisposition As String = sDisposition & "; filename=""" + sLocalPath.Replace("""", """""") & """" + Environment.NewLine
         Dim sContentLine As String = Environment.NewLine
         Dim sClose As String = sBoundryMarker + sBoundry + sBoundryMarker + Environment.NewLine
         Dim sTypeDeclaration As String = "Content-Type: content/stream;" & Environment.NewLine
@@ -1522,7 +1522,7 @@ Friend Class HighQClass
             ' Environment.NewLine is CR LF on Windows, which multipart bodies need between lines.
             ' The empty sContentLine after the Content-Type line ends the part headers, and the
             ' file bytes follow directly.
-            sHeaderData = sHeader + sDisposition2 + sTypeDeclaration + sContentLine
+            sHeaderData = sHeader + sFileDisposition + sTypeDeclaration + sContentLine
 
             baHeader = System.Text.Encoding.UTF8.GetBytes(sHeaderData)
 
@@ -1541,11 +1541,11 @@ Friend Class HighQClass
             iTotalSize = baHeader.Length + oFS.Length + baTail.Length
             oHWR.ContentLength = iTotalSize
 
-            Dim sReqStream As IO.Stream
-            sReqStream = oHWR.GetRequestStream
+            Dim oReqStream As IO.Stream
+            oReqStream = oHWR.GetRequestStream
 
             ' Write the Header and Tail to the bufer
-            sReqStream.Write(baHeader, 0, baHeader.Length)
+            oReqStream.Write(baHeader, 0, baHeader.Length)
 
             ' VB array bounds are inclusive, so this allocates 1,048,577 bytes. The chunk size
             ' only limits memory use; the request length is already fixed by ContentLength.
@@ -1553,21 +1553,21 @@ Friend Class HighQClass
             Do
                 iThisChunk = oFS.Read(baThisChunk, 0, baThisChunk.Length)
                 If iThisChunk = 0 Then Exit Do
-                sReqStream.Write(baThisChunk, 0, iThisChunk)
+                oReqStream.Write(baThisChunk, 0, iThisChunk)
             Loop
 
             ' Write the Tail to the bufer
-            sReqStream.Write(baTail, 0, baTail.Length)
+            oReqStream.Write(baTail, 0, baTail.Length)
 
             Try
-                sReqStream.Close()
+                oReqStream.Close()
             Catch
             End Try
             Try
-                sReqStream.Dispose()
+                oReqStream.Dispose()
             Catch ex As Exception
             End Try
-            sReqStream = Nothing
+            oReqStream = Nothing
 
             ' The local file is closed after the whole body is written but before GetResponse, so
             ' it is not held open while the reply is awaited.
@@ -1695,12 +1695,12 @@ Friend Class HighQClass
             Dim oFileIDElement As XmlElement
             oFileIDElement = CType(oRoot.SelectSingleNode("fileid"), XmlElement)
             If oFileIDElement IsNot Nothing Then
-                Dim sFileID1 As String
-                sFileID1 = oFileIDElement.InnerText
+                Dim sUploadedFileID As String
+                sUploadedFileID = oFileIDElement.InnerText
                 Try
                     ' The result comes from a fresh GetFile call, so an upload that succeeded can
                     ' still yield Nothing if that second request fails.
-                    oFile = GetFile(sFileID1)
+                    oFile = GetFile(sUploadedFileID)
                 Catch ex As Exception
                 End Try
             End If
@@ -2047,16 +2047,16 @@ Friend Class HighQClass
 
             oHWR.ContentLength = aPost.Length
 
-            Dim sReqStream As IO.Stream
-            sReqStream = oHWR.GetRequestStream
-            sReqStream.Write(aPost, 0, aPost.Length)
-            sReqStream.Close()
+            Dim oReqStream As IO.Stream
+            oReqStream = oHWR.GetRequestStream
+            oReqStream.Write(aPost, 0, aPost.Length)
+            oReqStream.Close()
 
             Try
-                sReqStream.Dispose()
+                oReqStream.Dispose()
             Catch ex As Exception
             End Try
-            sReqStream = Nothing
+            oReqStream = Nothing
 
             oHWSR = CType(oHWR.GetResponse(), Net.HttpWebResponse)
             oHWR = Nothing

@@ -477,17 +477,17 @@ Friend Class ShareFileClass
             oRequest.Method = "POST"
             oRequest.ContentType = "application/json"
 
-            Dim dRecent As New cShareFileSearchForRecentFiles
-            dRecent.Query = New cShareFileQueryForRecentFiles
-            dRecent.Query.ItemTypes.Add("File") 'or Folder
-            dRecent.Query.ParentID.Add(sId)
+            Dim oRecent As New cShareFileSearchForRecentFiles
+            oRecent.Query = New cShareFileQueryForRecentFiles
+            oRecent.Query.ItemTypes.Add("File") 'or Folder
+            oRecent.Query.ParentID.Add(sId)
             ' The wildcard matches every name under the parent; the date filter does the
             ' narrowing.
-            dRecent.Query.SearchQuery = "*"
+            oRecent.Query.SearchQuery = "*"
             ' The date is local time, with no offset and no T separator, and is sent as written.
-            dRecent.Query.CreateStartDate = dChangedAfter.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
+            oRecent.Query.CreateStartDate = dChangedAfter.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
             Dim javaScriptSerializer As New System.Web.Script.Serialization.JavaScriptSerializer
-            Dim sRecentSearchString As String = javaScriptSerializer.Serialize(dRecent)
+            Dim sRecentSearchString As String = javaScriptSerializer.Serialize(oRecent)
             Dim byteArray() As Byte = System.Text.UTF8Encoding.UTF8.GetBytes(sRecentSearchString)
             sRequest = Nothing
             oRequest.ContentLength = byteArray.Length
@@ -989,11 +989,11 @@ Friend Class ShareFileClass
             oRequest.Headers.Add(AuthorisationHeader)
             oRequest.Method = "POST"
             oRequest.ContentType = "application/json"
-            Dim dNewFolder As New cShareFileAddFolder
-            dNewFolder.Name = sName
-            dNewFolder.Description = sDescription
+            Dim oNewFolder As New cShareFileAddFolder
+            oNewFolder.Name = sName
+            oNewFolder.Description = sDescription
             Dim javaScriptSerializer As New System.Web.Script.Serialization.JavaScriptSerializer
-            Dim sNewFolder As String = javaScriptSerializer.Serialize(dNewFolder)
+            Dim sNewFolder As String = javaScriptSerializer.Serialize(oNewFolder)
             Dim byteArray() As Byte = System.Text.UTF8Encoding.UTF8.GetBytes(sNewFolder)
             sRequest = Nothing
             oRequest.ContentLength = byteArray.Length
@@ -1131,7 +1131,7 @@ Friend Class ShareFileClass
         End If
         Return oResult
     End Function
-    Public Function ShareCreateUser(ByVal sEmail As FileShareRecipient) As String
+    Public Function ShareCreateUser(ByVal oRecipient As FileShareRecipient) As String
         Dim oRequest As System.Net.HttpWebRequest = Nothing
         Dim oResponse As System.Net.HttpWebResponse = Nothing
         Dim oSR As System.IO.StreamReader = Nothing
@@ -1145,12 +1145,12 @@ Friend Class ShareFileClass
             oRequest.Headers.Add(AuthorisationHeader)
             oRequest.Method = "POST"
             oRequest.ContentType = "application/json"
-            Dim dNewUser As New cShareFileCreateUser
-            dNewUser.Email = sEmail.Email
-            dNewUser.FirstName = sEmail.FirstName
-            dNewUser.LastName = sEmail.LastName
+            Dim oNewUser As New cShareFileCreateUser
+            oNewUser.Email = oRecipient.Email
+            oNewUser.FirstName = oRecipient.FirstName
+            oNewUser.LastName = oRecipient.LastName
             Dim javaScriptSerializer As New System.Web.Script.Serialization.JavaScriptSerializer
-            Dim sNewUser As String = javaScriptSerializer.Serialize(dNewUser)
+            Dim sNewUser As String = javaScriptSerializer.Serialize(oNewUser)
             Dim byteArray() As Byte = System.Text.UTF8Encoding.UTF8.GetBytes(sNewUser)
             sRequest = Nothing
             oRequest.ContentLength = byteArray.Length
@@ -2613,11 +2613,11 @@ Friend Class ShareFileClass
                 Dim oParent As New cShareFileParent
                 oParent.Id = sFolderID
                 ' sUsers is not used in this branch; the recipient list is sent empty.
-                Dim oReceipients As New List(Of cShareFileRecipient)
+                Dim oRecipients As New List(Of cShareFileRecipient)
                 Dim oRequestNoMail As New cShareFileAPINonMailRequest
                 oRequestNoMail.ShareType = "Request"
                 oRequestNoMail.Title = sSubject
-                oRequestNoMail.Recipients = oReceipients
+                oRequestNoMail.Recipients = oRecipients
                 oRequestNoMail.Parent = oParent
                 ' Expiry and tracking both end 7 days after the local date today, date only.
                 oRequestNoMail.ExpirationDate = DateAdd(DateInterval.Day, 7, Date.Now).ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)

@@ -103,11 +103,11 @@ Friend Class cShareFileChild
 
         ' Downloads at most once per instance. Later calls return True without fetching again.
         If msKHDownloadedTo IsNot Nothing Then Return True
-        Dim flag As Boolean = TryCast(KHCitrixShareFileConnection.KHShare, ShareFileClass).DownloadFile(KHFileId, DownloadFolder, KHFileName, sDownloadedTo)
+        Dim bDownloaded As Boolean = TryCast(KHCitrixShareFileConnection.KHShare, ShareFileClass).DownloadFile(KHFileId, DownloadFolder, KHFileName, sDownloadedTo)
 
         ' The path is stored only on success, so a failed attempt can be retried.
-        If flag Then msKHDownloadedTo = sDownloadedTo
-        Return flag
+        If bDownloaded Then msKHDownloadedTo = sDownloadedTo
+        Return bDownloaded
     End Function
 
     ReadOnly Property KHDownloadedTo As String Implements iKHShareFile.KHDownloadedTo
