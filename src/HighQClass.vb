@@ -38,9 +38,6 @@ Friend Class HighQClass
     Private msAuthorisationURL As String = "https://{0}.highq.com/{0}/api/oauth2/token"
     Private msHostname As String = String.Empty
 
-    Private msUsername As String = String.Empty
-    Private msPassword As String = String.Empty
-
     Private moAuth As cHighQAuthorisation = Nothing
 
     Private _Password As String
@@ -299,7 +296,6 @@ Friend Class HighQClass
     Public Function DownloadFile(sId As String, sToFolder As String, sFileName As String, ByRef sDownloadedTo As String) As Boolean
         Dim oHWR As Net.HttpWebRequest = Nothing
         Dim oHWSR As Net.HttpWebResponse = Nothing
-        Dim sResult As String = String.Empty
         ' Path.Combine returns sFileName alone when it is an absolute path, and sToFolder is then
         ' ignored.
         Dim sPath As String = IO.Path.Combine(sToFolder, sFileName)
@@ -770,7 +766,6 @@ Friend Class HighQClass
         Dim oHWR As Net.HttpWebRequest = Nothing
         Dim oHWSR As Net.HttpWebResponse = Nothing
 
-        Dim sResult As String = String.Empty
         DeleteFile = True
 
         Dim sb As StringBuilder
@@ -878,7 +873,6 @@ Friend Class HighQClass
         Dim oHWR As Net.HttpWebRequest = Nothing
         Dim oHWSR As Net.HttpWebResponse = Nothing
 
-        Dim sResult As String = String.Empty
         DeleteDeletedFile = True
 
         Dim sb As StringBuilder
@@ -1408,9 +1402,6 @@ Friend Class HighQClass
     End Function
 
     Public Function AddFile(sFolderID As String, sFileID As String, sLocalPath As String) As iKHShareFile
-        Dim blNewFile As Boolean = False
-        Dim baSecondFileData As Byte() = New Byte() {}
-
         Dim oFI As IO.FileInfo
 
         Dim sBoundryMarker As String = "--"

@@ -611,7 +611,6 @@ Friend Class ShareFileClass
         End If
         Dim oResult As cShareFileQueryResult = Nothing
         Dim javaScriptSerialiser As New System.Web.Script.Serialization.JavaScriptSerializer
-        Dim oFolder As cShareFileFolder = Nothing
         Try
             ' JavaScriptSerializer matches JSON keys to property names, and a dotted key such as
             ' odata.metadata cannot match one. Renaming lets those fields bind to MetaData and

@@ -98,8 +98,7 @@ Friend Class cShareFileFolder
         Next
 
         For Each oFolderChild In Files
-            ' cShareFileChild implements iKHShareFile, so this is a direct cast.
-            oKHFile = CType(oFolderChild, iKHShareFile)
+            oKHFile = oFolderChild
             moKHFiles.Add(oKHFile)
         Next
     End Sub
