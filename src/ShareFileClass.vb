@@ -1705,8 +1705,8 @@ Friend Class ShareFileClass
             ' list.
             If Not oUploadResult.UploadError Then
                 For Each oItem In oUploadResult.UploadedFiles
-                    ' The lookup goes through Me, whatever instance is newest. A Nothing from
-                    ' GetFile is still added, so the list can hold Nothing entries.
+                    ' The lookup goes through this connection. A Nothing from GetFile is still
+                    ' added, so the list can hold Nothing entries.
                     Dim oFile As iKHShareFile = GetFile(oItem.id)
                     oReturn.Add(oFile)
                 Next
@@ -2191,8 +2191,8 @@ Friend Class ShareFileClass
 
     Public Sub New()
         ' This runs before the logging check, so the shared KHShare always points at the most
-        ' recently constructed instance, even with logging off. UploadFile looks up uploaded files
-        ' through it.
+        ' recently constructed instance, even with logging off. The folders, files and search
+        ' results it hands out reach their connection through it.
         KHCitrixShareFileConnection.KHShare = Me
         If Not FileShareHandler.mbLogging Then Exit Sub
         Try
